@@ -8,11 +8,15 @@ Public Class GoHookClass
     Private sVersion As String = "1.1.14 30Jan2013"
     Private bPaidForProductKey As Boolean = False
     Private bTestProductKey As Boolean = False
+    Private Const PRODUCT_KEY_HASH As String = "AF391539EE8B310C7D60936A0696A10EA08D19091A8DAF7BFA08D4DBC7FA3E5D"
+    Private Const UNREGISTERED_MAX_WORDS As Integer = 5
 
     Private Const MAXIMUM_ALLOWED_TOKENS As Integer = 2048
     Private iMaxTokens As Integer = MAXIMUM_ALLOWED_TOKENS
     Private iTokenCount As Integer
     Private iWordCount As Integer
+    Private iTEMPTokens As Integer
+    Private iTEMPWords As Integer
     Private iLogFileLevel As Integer = 0
     Private sGoHookDetails As String
     Private iDatabaseBrand As Integer = 0
@@ -3277,6 +3281,102 @@ Public Class GoHookClass
 #End Region
 
     End Sub
+
+#End Region
+
+
+#Region " Routine 14.2 Write Debug Log File"
+
+    Private Sub WriteDebugLogFile(ByVal sString As String)
+
+#Region " Definitions"
+
+        Dim iFileHandleForDebugFile As Integer
+
+#End Region
+
+#Region ""
+
+        iFileHandleForDebugFile = FreeFile()
+
+        Try
+            FileOpen(iFileHandleForDebugFile, sCurrentDir & "DEBUGLOG.TXT", OpenMode.Append, OpenAccess.Write, OpenShare.Shared)
+            PrintLine(iFileHandleForDebugFile, sString)
+            FileClose(iFileHandleForDebugFile)
+        Catch ex As Exception
+        End Try
+
+#End Region
+
+    End Sub
+
+#End Region
+
+
+#Region " Routine 15 - Validate product key code against its stored hash"
+
+    Private Function ValidateProductKeyCode(ByVal sProductKey As String, ByRef bPaid As Boolean) As Boolean
+
+#Region " Definitions"
+
+        Dim sKeyHash As String          'Hex SHA-256 of the key
+
+#End Region
+
+#Region ""
+
+        sKeyHash = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(UCase(Trim(sProductKey)))))
+        bPaid = (sKeyHash = PRODUCT_KEY_HASH)
+
+        ValidateProductKeyCode = bPaid
+
+#End Region
+
+    End Function
+
+#End Region
+
+
+#Region " Routine 15.1 - Keep the first words of the input for an unregistered copy"
+
+    Private Function IsValidProductKey(ByVal sString As String, ByVal bPaid As Boolean, _
+        ByVal bTest As Boolean) As String
+
+#Region " Definitions"
+
+        Dim iLoop As Integer
+        Dim iWords As Integer           'Words seen so far
+        Dim sSingleChar As String
+        Dim sPreviousChar As String
+
+        iWords = 0
+        sPreviousChar = Space(1)
+
+#End Region
+
+#Region ""
+
+        If bPaid = False Or bTest = False Then
+
+            For iLoop = 1 To Len(sString)
+                sSingleChar = Mid$(sString, iLoop, 1)
+                If sSingleChar <> Space(1) And sPreviousChar = Space(1) Then
+                    iWords = iWords + 1
+                    If iWords > UNREGISTERED_MAX_WORDS Then
+                        sString = RTrim(Left$(sString, iLoop - 1))
+                        Exit For
+                    End If
+                End If
+                sPreviousChar = sSingleChar
+            Next iLoop
+
+        End If
+
+        IsValidProductKey = sString
+
+#End Region
+
+    End Function
 
 #End Region
 
