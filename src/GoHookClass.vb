@@ -651,7 +651,7 @@ Public Class GoHookClass
 
                         aStopWordsRead(iStopWordCount) = sReadInStopWordArray(iSpaceLocation)
                         iStopWordCount = iStopWordCount + 1
-                        If iStopWordCount > UBound(sStopWordArray) Then
+                        If iStopWordCount >= UBound(aStopWordsRead) Then
                             Exit While
                         End If
 

@@ -28,6 +28,43 @@ Public Class GoHookClassTests
 
 #End Region
 
+#Region " J7 - Stop words"
+
+    <Fact>
+    Public Sub StopWordsFromAnArrayEntryOfSeveralWordsAreLeftOut()
+
+        Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
+        Dim aStopWords() As String = {"the", "a  of"}
+        Dim iCount As Integer
+
+        oGoHook.GetStopWords(aStopWords, iCount)
+
+        Assert.Equal(3, iCount)
+        Assert.Equal(" Title LIKE '% red %' AND Title LIKE '% car %' ", oGoHook.SQLClause("the red of car"))
+        Assert.Equal(2, oGoHook.HasFoundStopWords)
+        Assert.Equal(New Object() {"the", "of"}, oGoHook.GetFoundStopWords.ToArray())
+
+    End Sub
+
+    <Fact>
+    Public Sub StopWordsFromAFileAreLeftOut()
+
+        Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
+        Dim sFile As String = IO.Path.GetTempFileName()
+        Dim iCount As Integer
+
+        IO.File.WriteAllLines(sFile, {"the", "", "an of"})
+        oGoHook.GetStopWordsFile(sFile, iCount)
+        IO.File.Delete(sFile)
+
+        Assert.Equal(3, iCount)
+        Assert.Equal(" Title LIKE '% red %' ", oGoHook.SQLClause("the red of"))
+        Assert.Equal(New Object() {"the", "of"}, oGoHook.GetFoundStopWords.ToArray())
+
+    End Sub
+
+#End Region
+
 #Region " J14 - Product key"
 
     <Fact>
