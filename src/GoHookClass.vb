@@ -1927,7 +1927,8 @@ Public Class GoHookClass
 
         For iWordBeg = 1 To Len(GetRootWord)
             sCharacter = Mid$(GetRootWord, iWordBeg, 1)
-            If Not (IsCharacter(sCharacter)) And Not (IsNumeric(sCharacter)) Then
+            If Not (IsCharacter(sCharacter)) And Not (IsNumeric(sCharacter)) _
+                And Not (iWordBeg = 1 And sCharacter = HYPHEN) Then                                                     'Leading hyphen is a NOT
                 GetRootWord = ""
                 Exit Function
             End If

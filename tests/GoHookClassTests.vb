@@ -28,6 +28,35 @@ Public Class GoHookClassTests
 
 #End Region
 
+#Region " J6 - Wildcards"
+
+    <Fact>
+    Public Sub AsteriskWordsExpandToUnderscores()
+
+        Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
+        oGoHook.MaximumAsteriskExpansion = 2
+
+        Assert.Equal(" Title LIKE '% car %' AND (Title LIKE '% comp %' OR Title LIKE '% comp_ %' OR " _
+            & "Title LIKE '% comp__ %') ", oGoHook.SQLClause("car comp*"))
+        Assert.Equal(" (Title LIKE '% ing %' OR Title LIKE '% _ing %' OR Title LIKE '% __ing %') ", _
+            oGoHook.SQLClause("*ing"))
+
+    End Sub
+
+    <Fact>
+    Public Sub NegatedAsteriskWordIsExpandedUnderNot()
+
+        Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
+        oGoHook.MaximumAsteriskExpansion = 2
+
+        Assert.Equal(" Title LIKE '% car %' AND NOT (Title LIKE '% comp %' OR Title LIKE '% comp_ %' OR " _
+            & "Title LIKE '% comp__ %') ", oGoHook.SQLClause("car -comp*"))
+        Assert.Equal(" Title LIKE '% email %' ", oGoHook.SQLClause("e-mail*"))
+
+    End Sub
+
+#End Region
+
 #Region " J7 - Stop words"
 
     <Fact>
