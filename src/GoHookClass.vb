@@ -41,8 +41,8 @@ Public Class GoHookClass
     Private Const LIKE_PREFIX_NOSPACE As String = " LIKE '%"
     Private Const LIKE_SUFFIX_NOSPACE As String = "%' "
 
-    Private sSQLDataPrefix As String = LIKE_PREFIX_NOSPACE & Space(1)
-    Private sSQLDataSuffix As String = Space(1) & LIKE_SUFFIX_NOSPACE
+    Private sSQLDataPrefix As String = LIKE_PREFIX_NOSPACE
+    Private sSQLDataSuffix As String = LIKE_SUFFIX_NOSPACE
     Private sFieldName As String
     Private bAddLeadingTrailingSpaces As Boolean = False
     Private bIgnoreCaseInLogicals As Boolean = False
@@ -405,6 +405,9 @@ Public Class GoHookClass
             If bAddLeadingTrailingSpaces = False Then
                 sSQLDataPrefix = LIKE_PREFIX_NOSPACE
                 sSQLDataSuffix = LIKE_SUFFIX_NOSPACE
+            Else
+                sSQLDataPrefix = LIKE_PREFIX_NOSPACE & Space(1)
+                sSQLDataSuffix = Space(1) & LIKE_SUFFIX_NOSPACE
             End If
 
         End Set

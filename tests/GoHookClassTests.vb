@@ -22,7 +22,7 @@ Public Class GoHookClassTests
     <Fact>
     Public Sub EachWordBecomesALikeJoinedWithAnd()
 
-        Assert.Equal(" Title LIKE '% red %' AND Title LIKE '% car %' ", NewGoHook().SQLClause("red car"))
+        Assert.Equal(" Title LIKE '%red%' AND Title LIKE '%car%' ", NewGoHook().SQLClause("red car"))
 
     End Sub
 
@@ -35,9 +35,9 @@ Public Class GoHookClassTests
 
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
 
-        Assert.Equal(" (Title LIKE '% red %' OR Title LIKE '% blue %') AND NOT Title LIKE '% car %' ", _
+        Assert.Equal(" (Title LIKE '%red%' OR Title LIKE '%blue%') AND NOT Title LIKE '%car%' ", _
             oGoHook.SQLClause("(red OR blue) NOT car"))
-        Assert.Equal(" Title LIKE '% red %' AND NOT Title LIKE '% blue %' ", oGoHook.SQLClause("red -blue"))
+        Assert.Equal(" Title LIKE '%red%' AND NOT Title LIKE '%blue%' ", oGoHook.SQLClause("red -blue"))
         Assert.False(oGoHook.HaveParensChanged)
 
     End Sub
@@ -51,12 +51,12 @@ Public Class GoHookClassTests
 
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
 
-        Assert.Equal(" Title LIKE '% red car %' AND Title LIKE '% blue %' ", _
+        Assert.Equal(" Title LIKE '%red car%' AND Title LIKE '%blue%' ", _
             oGoHook.SQLClause(Chr(34) & "red car" & Chr(34) & " blue"))
-        Assert.Equal(" Title LIKE '% OBrien %' ", oGoHook.SQLClause("O'Brien"))
+        Assert.Equal(" Title LIKE '%OBrien%' ", oGoHook.SQLClause("O'Brien"))
 
         oGoHook.AllowableInputCharacters = oGoHook.AllowableInputCharacters & "'"
-        Assert.Equal(" Title LIKE '% O''Brien %' ", oGoHook.SQLClause("O'Brien"))
+        Assert.Equal(" Title LIKE '%O''Brien%' ", oGoHook.SQLClause("O'Brien"))
 
     End Sub
 
@@ -69,7 +69,7 @@ Public Class GoHookClassTests
 
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
 
-        Assert.Equal(" Title LIKE '% red %' AND Title LIKE '% car %' ", oGoHook.SQLClause("a red; car!"))
+        Assert.Equal(" Title LIKE '%red%' AND Title LIKE '%car%' ", oGoHook.SQLClause("a red; car!"))
         Assert.Equal("a red car", oGoHook.ScrubbedInputLine)
         Assert.True(oGoHook.HasInputLineHasChanged1)
         Assert.True(oGoHook.HasInputCharacters)
@@ -84,8 +84,8 @@ Public Class GoHookClassTests
     <Fact>
     Public Sub NumberRangeBecomesAnOrListAndHyphenNegatesIt()
 
-        Assert.Equal(" Title LIKE '% car %' AND NOT (Title LIKE '% 1990 %' OR Title LIKE '% 1991 %' OR " _
-            & "Title LIKE '% 1992 %' OR Title LIKE '% 1993 %') ", NewGoHook().SQLClause("car -1990..1993"))
+        Assert.Equal(" Title LIKE '%car%' AND NOT (Title LIKE '%1990%' OR Title LIKE '%1991%' OR " _
+            & "Title LIKE '%1992%' OR Title LIKE '%1993%') ", NewGoHook().SQLClause("car -1990..1993"))
 
     End Sub
 
@@ -99,9 +99,9 @@ Public Class GoHookClassTests
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
         oGoHook.MaximumAsteriskExpansion = 2
 
-        Assert.Equal(" Title LIKE '% car %' AND (Title LIKE '% comp %' OR Title LIKE '% comp_ %' OR " _
-            & "Title LIKE '% comp__ %') ", oGoHook.SQLClause("car comp*"))
-        Assert.Equal(" (Title LIKE '% ing %' OR Title LIKE '% _ing %' OR Title LIKE '% __ing %') ", _
+        Assert.Equal(" Title LIKE '%car%' AND (Title LIKE '%comp%' OR Title LIKE '%comp_%' OR " _
+            & "Title LIKE '%comp__%') ", oGoHook.SQLClause("car comp*"))
+        Assert.Equal(" (Title LIKE '%ing%' OR Title LIKE '%_ing%' OR Title LIKE '%__ing%') ", _
             oGoHook.SQLClause("*ing"))
 
     End Sub
@@ -112,9 +112,9 @@ Public Class GoHookClassTests
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
         oGoHook.MaximumAsteriskExpansion = 2
 
-        Assert.Equal(" Title LIKE '% car %' AND NOT (Title LIKE '% comp %' OR Title LIKE '% comp_ %' OR " _
-            & "Title LIKE '% comp__ %') ", oGoHook.SQLClause("car -comp*"))
-        Assert.Equal(" Title LIKE '% email %' ", oGoHook.SQLClause("e-mail*"))
+        Assert.Equal(" Title LIKE '%car%' AND NOT (Title LIKE '%comp%' OR Title LIKE '%comp_%' OR " _
+            & "Title LIKE '%comp__%') ", oGoHook.SQLClause("car -comp*"))
+        Assert.Equal(" Title LIKE '%email%' ", oGoHook.SQLClause("e-mail*"))
 
     End Sub
 
@@ -132,7 +132,7 @@ Public Class GoHookClassTests
         oGoHook.GetStopWords(aStopWords, iCount)
 
         Assert.Equal(3, iCount)
-        Assert.Equal(" Title LIKE '% red %' AND Title LIKE '% car %' ", oGoHook.SQLClause("the red of car"))
+        Assert.Equal(" Title LIKE '%red%' AND Title LIKE '%car%' ", oGoHook.SQLClause("the red of car"))
         Assert.Equal(2, oGoHook.HasFoundStopWords)
         Assert.Equal(New Object() {"the", "of"}, oGoHook.GetFoundStopWords.ToArray())
 
@@ -150,7 +150,7 @@ Public Class GoHookClassTests
         IO.File.Delete(sFile)
 
         Assert.Equal(3, iCount)
-        Assert.Equal(" Title LIKE '% red %' ", oGoHook.SQLClause("the red of"))
+        Assert.Equal(" Title LIKE '%red%' ", oGoHook.SQLClause("the red of"))
         Assert.Equal(New Object() {"the", "of"}, oGoHook.GetFoundStopWords.ToArray())
 
     End Sub
@@ -171,7 +171,7 @@ Public Class GoHookClassTests
         IO.File.Delete(sFile)
 
         Assert.Equal(1, iCount)
-        Assert.Equal(" Title LIKE '% red %' AND Title LIKE '% color %' AND Title LIKE '% tyre %' ", _
+        Assert.Equal(" Title LIKE '%red%' AND Title LIKE '%color%' AND Title LIKE '%tyre%' ", _
             oGoHook.SQLClause("red Colour tyre"))
         Assert.Equal(1, oGoHook.HasChangedSpellingWords)
 
@@ -191,9 +191,9 @@ Public Class GoHookClassTests
         oGoHook.AllRowsCharacter = "*"
         oGoHook.DefaultSearchPhrase = " novel "
 
-        Assert.Equal("SELECT * FROM Books WHERE  Title LIKE '% red %'  ORDER BY Title", oGoHook.SQLClause("red"))
+        Assert.Equal("SELECT * FROM Books WHERE  Title LIKE '%red%'  ORDER BY Title", oGoHook.SQLClause("red"))
         Assert.Equal("SELECT * FROM Books  ORDER BY Title", oGoHook.SQLClause("*"))
-        Assert.Equal("SELECT * FROM Books WHERE  Title LIKE '% novel %'  ORDER BY Title", oGoHook.SQLClause("a b"))
+        Assert.Equal("SELECT * FROM Books WHERE  Title LIKE '%novel%'  ORDER BY Title", oGoHook.SQLClause("a b"))
         Assert.True(oGoHook.HasInputLineHasChanged2)
 
     End Sub
@@ -234,7 +234,7 @@ Public Class GoHookClassTests
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
 
         oGoHook.IgnoreCaseInLogicals = True
-        Assert.Equal(" Title LIKE '% red %' OR Title LIKE '% blue %' ", oGoHook.SQLClause("red or blue"), _
+        Assert.Equal(" Title LIKE '%red%' OR Title LIKE '%blue%' ", oGoHook.SQLClause("red or blue"), _
             ignoreCase:=True)
 
         oGoHook.SQLDataPrefix = " = '"
@@ -264,7 +264,7 @@ Public Class GoHookClassTests
         oGoHook.SQLClause("red car")
         sLog = IO.File.ReadAllText(sLogFile)
 
-        Assert.Contains(" Title LIKE '% red %' AND Title LIKE '% car %' ", sLog)
+        Assert.Contains(" Title LIKE '%red%' AND Title LIKE '%car%' ", sLog)
         Assert.Contains(" [USR IP ADDRESS] 127.0.0.1", sLog)
         Assert.Contains(" [DBASE RECORDS ] 1,234", sLog)
         Assert.Contains("<br/>&nbsp;[USR&nbsp;IP&nbsp;ADDRESS]&nbsp;127.0.0.1<br/>", oGoHook.GetGoHookDetailsHTML)
@@ -330,11 +330,11 @@ Public Class GoHookClassTests
         Dim oUnclosed As GoHookClass.GoHookClass = NewGoHook()
         Dim oEmpty As GoHookClass.GoHookClass = NewGoHook()
 
-        Assert.Equal(" (Title LIKE '% red %' OR Title LIKE '% blue %' AND Title LIKE '% car %') ", _
+        Assert.Equal(" (Title LIKE '%red%' OR Title LIKE '%blue%' AND Title LIKE '%car%') ", _
             oUnclosed.SQLClause("(red OR blue car"))
         Assert.True(oUnclosed.HaveParensChanged)
 
-        Assert.Equal(" Title LIKE '% red %' AND Title LIKE '% car %' ", oEmpty.SQLClause("red () car"))
+        Assert.Equal(" Title LIKE '%red%' AND Title LIKE '%car%' ", oEmpty.SQLClause("red () car"))
         Assert.True(oEmpty.HaveParensChanged)
 
     End Sub
@@ -344,7 +344,7 @@ Public Class GoHookClassTests
 
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
 
-        Assert.Equal(" Title LIKE '% red %' AND Title LIKE '% car %' ", _
+        Assert.Equal(" Title LIKE '%red%' AND Title LIKE '%car%' ", _
             oGoHook.SQLClause(Chr(34) & "red car"))
         Assert.True(oGoHook.HaveDoubleQuotesChanged)
 
@@ -358,14 +358,14 @@ Public Class GoHookClassTests
 
         Assert.Equal(oGoHook.SQLClause("1990..1993"), oGoHook.SQLClause("1993..1990"))
 
-        Assert.Equal(" (Title LIKE '% 1 %' OR Title LIKE '% 2 %') AND (Title LIKE '% 3 %' OR Title LIKE '% 4 %') AND " _
-            & "(Title LIKE '% 5 %' OR Title LIKE '% 6 %') AND Title LIKE '% 78 %' ", _
+        Assert.Equal(" (Title LIKE '%1%' OR Title LIKE '%2%') AND (Title LIKE '%3%' OR Title LIKE '%4%') AND " _
+            & "(Title LIKE '%5%' OR Title LIKE '%6%') AND Title LIKE '%78%' ", _
             oGoHook.SQLClause("1..2 3..4 5..6 7..8"))
 
         sClause = oGoHook.SQLClause("1..1000")
         Assert.Equal(343, oGoHook.WordCount)
-        Assert.Contains("'% 115 %' OR Title LIKE '% 122 %'", sClause)
-        Assert.EndsWith("'% 999 %' OR Title LIKE '% 1000 %') ", sClause)
+        Assert.Contains("'%115%' OR Title LIKE '%122%'", sClause)
+        Assert.EndsWith("'%999%' OR Title LIKE '%1000%') ", sClause)
 
     End Sub
 
@@ -375,7 +375,7 @@ Public Class GoHookClassTests
         Dim oGoHook As GoHookClass.GoHookClass = NewGoHook()
         oGoHook.MaximumAsteriskExpansion = 13
 
-        Assert.Equal(" Title LIKE '% comp %' ", oGoHook.SQLClause("comp*"))
+        Assert.Equal(" Title LIKE '%comp%' ", oGoHook.SQLClause("comp*"))
 
     End Sub
 
