@@ -458,7 +458,7 @@ Public Class GoHookClass
         Get
 
             Dim sTempString As String
-            sTempString = Replace(sGoHookDetails, vbCrLf, "<br/>")
+            sTempString = Replace(WebUtility.HtmlEncode(sGoHookDetails), vbCrLf, "<br/>")
             sTempString = Replace(sTempString, Space(1), "&nbsp;")
 
             GetGoHookDetailsHTML = sTempString

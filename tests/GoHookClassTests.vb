@@ -269,6 +269,9 @@ Public Class GoHookClassTests
         Assert.Contains(" [DBASE RECORDS ] 1,234", sLog)
         Assert.Contains("<br/>&nbsp;[USR&nbsp;IP&nbsp;ADDRESS]&nbsp;127.0.0.1<br/>", oGoHook.GetGoHookDetailsHTML)
 
+        oGoHook.SQLClause("red <i>car")
+        Assert.Contains("INPUT]&nbsp;red&nbsp;&lt;i&gt;car<br/>", oGoHook.GetGoHookDetailsHTML)
+
     End Sub
 
 #End Region
