@@ -138,6 +138,7 @@ Public Class GoHookClass
         Dim bExitNow As Boolean
         Dim iWhereClause As Integer
         Dim m_clause As String
+        Dim sDefaultPhrase As String
         Dim sArray(MAX_SPELLING_WORDS, 1) As String
 
 #End Region
@@ -150,6 +151,11 @@ Public Class GoHookClass
         sInputStringRaw = sInputString
         sInputStringScrubbed = sInputString
         iFoundStopWords = 0
+        aStopWordsFound.Clear()
+        iChangedSpellingWords = 0
+        bMajorInputProblem = False
+        bInputParensChanged = False
+        bInputQuotesChanged = False
 
         If Len(sFieldName) < 1 Then
             SQLFieldName = "DefaultField"
@@ -235,8 +241,12 @@ Public Class GoHookClass
                 m_clause = sCommandPrefix & m_clause & sCommandSuffix
             Else
                 If sDefaultSearchWord.Length > 0 Then
-                    m_clause = SQLClause(sDefaultSearchWord)
-                    bSQLClauseHasChars = True
+                    sDefaultPhrase = sDefaultSearchWord
+                    sDefaultSearchWord = ""                                 'The default phrase is searched once
+                    m_clause = SQLClause(sDefaultPhrase)
+                    sDefaultSearchWord = sDefaultPhrase
+                    bSQLClauseHasChars = (Len(m_clause) > 0)
+                    bMajorInputProblem = True
                 End If
             End If
         Else

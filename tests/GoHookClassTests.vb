@@ -196,6 +196,10 @@ Public Class GoHookClassTests
         Assert.Equal("SELECT * FROM Books WHERE  Title LIKE '%novel%'  ORDER BY Title", oGoHook.SQLClause("a b"))
         Assert.True(oGoHook.HasInputLineHasChanged2)
 
+        oGoHook.DefaultSearchPhrase = "b"
+        Assert.Equal("", oGoHook.SQLClause("a"))
+        Assert.False(oGoHook.HasInputCharacters)
+
     End Sub
 
 #End Region
