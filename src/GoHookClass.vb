@@ -359,7 +359,7 @@ Public Class GoHookClass
                 iDatabaseBrand = value
 
                 Select Case value
-                    Case DatabaseTypes.MySQL
+                    Case DatabaseTypes.MySQL, DatabaseTypes.SQLite, DatabaseTypes.Oracle
                         sFieldNamePrefix = "' '||"
                         sFieldNameSuffix = "||' '"
                     Case Else
@@ -1387,13 +1387,13 @@ Public Class GoHookClass
             If bAddSpaces = True Then
                 sReturn = sFieldNamePrefix & s(iIndex).ToString
                 For iIndex = 1 To s.Count - 1 Step 1
-                    sReturn = sReturn & sFieldNameSuffix & vbPlus & s(iIndex).ToString
+                    sReturn = sReturn & sFieldNameSuffix & Mid$(sFieldNamePrefix, 4) & s(iIndex).ToString  'Brand's concatenation
                 Next iIndex
                 sReturn = sReturn & sFieldNameSuffix
             Else
                 sReturn = s(iIndex).ToString
                 For iIndex = 1 To s.Count - 1 Step 1
-                    sReturn = sReturn & vbPlus & s(iIndex).ToString
+                    sReturn = sReturn & Mid$(sFieldNamePrefix, 4) & s(iIndex).ToString
                 Next iIndex
             End If
         End If

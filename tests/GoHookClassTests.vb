@@ -212,6 +212,7 @@ Public Class GoHookClassTests
         Dim oIndexing As New GoHookClass.GoHookClass
         Dim oSQLServer As New GoHookClass.GoHookClass
         Dim oMySQL As New GoHookClass.GoHookClass
+        Dim oSQLite As New GoHookClass.GoHookClass
 
         oIndexing.SQLFieldName = "Title"
         Assert.Equal(Chr(34) & "red" & Chr(34) & " OR " & Chr(34) & "car" & Chr(34), oIndexing.SQLClause("red OR car"))
@@ -223,8 +224,12 @@ Public Class GoHookClassTests
 
         oMySQL.DatabaseBrand = GoHookClass.GoHookClass.DatabaseTypes.MySQL
         oMySQL.AddLeadingAndTrailingSpaces = True
-        oMySQL.SQLFieldName = "Title"
-        Assert.Equal(" ' '||Title||' ' LIKE '% red %' ", oMySQL.SQLClause("red"))
+        oMySQL.SQLFieldName = "Title, Author"
+        Assert.Equal(" ' '||Title||' '||Author||' ' LIKE '% red %' ", oMySQL.SQLClause("red"))
+
+        oSQLite.DatabaseBrand = GoHookClass.GoHookClass.DatabaseTypes.SQLite
+        oSQLite.SQLFieldName = "Title, Author"
+        Assert.Equal(" Title||Author LIKE '%red%' ", oSQLite.SQLClause("red"))
 
     End Sub
 
