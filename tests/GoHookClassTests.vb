@@ -136,6 +136,10 @@ Public Class GoHookClassTests
         Assert.Equal(2, oGoHook.HasFoundStopWords)
         Assert.Equal(New Object() {"the", "of"}, oGoHook.GetFoundStopWords.ToArray())
 
+        oGoHook.GetStopWords(Enumerable.Repeat("x y z", 1100).ToArray(), iCount)
+        Assert.Equal(1024, iCount)
+        Assert.Equal(" Title LIKE '%red%' ", oGoHook.SQLClause("red"))
+
     End Sub
 
     <Fact>
