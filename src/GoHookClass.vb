@@ -79,7 +79,6 @@ Public Class GoHookClass
     Private Const ASTERISK_END_WORD As Integer = 64
 
     Private Const vbComma As Char = ","c
-    Private Const vbPlus As String = "+"
 
     Private sCurrentDir As String = System.AppDomain.CurrentDomain.BaseDirectory
     Private Const MAX_NUMBER_RANGES_IN_QUERY As Integer = 3
