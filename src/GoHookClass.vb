@@ -958,8 +958,8 @@ Public Class GoHookClass
 
         Dim iLoop1 As Integer
         For iLoop1 = 0 To MAX_SPELLING_WORDS
-            sArray(iLoop1, SpellingColumns.CorrectSpelling) = 999
-            sArray(iLoop1, SpellingColumns.Misspelled) = ""
+            sArray(iLoop1, TokenColumns.Token) = Tokens.NULEntry
+            sArray(iLoop1, TokenColumns.ActualText) = ""
         Next iLoop1
 
     End Sub
@@ -2405,19 +2405,19 @@ Public Class GoHookClass
 
                     Case LEFT_PAREN
 
-                        sArray(iTokenCounter, 0) = aDACharacter
-                        sArray(iTokenCounter, 1) = CStr(Tokens.LeftParen)
+                        sArray(iTokenCounter, TokenColumns.ActualText) = aDACharacter
+                        sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.LeftParen)
                         iTokenCounter = iTokenCounter + 1
                         aLRParen = ""
 
                     Case RIGHT_PAREN
 
                         aLRParen = Trim(Replace(aLRParen, DOUBLE_QUOTE, ""))
-                        sArray(iTokenCounter, 0) = aLRParen
-                        sArray(iTokenCounter, 1) = CStr(Tokens.Word)
+                        sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                        sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.Word)
                         iTokenCounter = iTokenCounter + 1
-                        sArray(iTokenCounter, 0) = RIGHT_PAREN
-                        sArray(iTokenCounter, 1) = CStr(Tokens.RightParen)
+                        sArray(iTokenCounter, TokenColumns.ActualText) = RIGHT_PAREN
+                        sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.RightParen)
                         iTokenCounter = iTokenCounter + 1
                         aLRParen = ""
 
@@ -2428,20 +2428,20 @@ Public Class GoHookClass
                         Select Case aLRParen
 
                             Case "AND"
-                                sArray(iTokenCounter, 0) = aLRParen
-                                sArray(iTokenCounter, 1) = CStr(Tokens.AndToken)
+                                sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.AndToken)
                                 aLRParen = ""
                                 iTokenCounter = iTokenCounter + 1
 
                             Case "OR"
-                                sArray(iTokenCounter, 0) = aLRParen
-                                sArray(iTokenCounter, 1) = CStr(Tokens.OrToken)
+                                sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.OrToken)
                                 aLRParen = ""
                                 iTokenCounter = iTokenCounter + 1
 
                             Case "NOT"
-                                sArray(iTokenCounter, 0) = aLRParen
-                                sArray(iTokenCounter, 1) = CStr(Tokens.NotToken)
+                                sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.NotToken)
                                 aLRParen = ""
                                 iTokenCounter = iTokenCounter + 1
 
@@ -2452,8 +2452,8 @@ Public Class GoHookClass
                                 aLRParen = ScrubSingleChars(aLRParen)
                                 If Len(aLRParen) > 0 Then
                                     If IsStopWord(aLRParen, aStopWordsRead) = False Then
-                                        sArray(iTokenCounter, 0) = aLRParen
-                                        sArray(iTokenCounter, 1) = CStr(Tokens.Word)
+                                        sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                        sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.Word)
                                         iTokenCounter = iTokenCounter + 1
                                     Else
                                         aStopWordsFound.Add(aLRParen)
