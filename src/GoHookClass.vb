@@ -88,14 +88,14 @@ Public Class GoHookClass
     Private Const TOO_MANY_PARENS As Integer = -99
 
     Private Const ALLOWABLE_CHARS_ALL As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz ()+-" _
-        & "0123456789|_*';:`!@#$^=/\~&?<>{}[],." & Chr(34) & Chr(1)
+        & "0123456789|_*';:`!@#$^=/\~&?<>{}[],." & DOUBLE_QUOTE & Chr(1)
     Private Const ALLOWABLE_CHARS_NORMAL As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz" _
-        & "0123456789 ()*-." & Chr(34)
+        & "0123456789 ()*-." & DOUBLE_QUOTE
     Private Const ALLOWABLE_CHARS_ONLY As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz" _
         & "0123456789 "
     Private Const ALLOWABLE_NUMBERS_ONLY As String = "0123456789"
-    Private Const FINAL_SCRUB_EXCEPTIONS As String = "*_-+'" & Chr(34) & Chr(1)
-    Private Const DISALLOWED_WORD_CHARS As String = "()*-." & Chr(34)
+    Private Const FINAL_SCRUB_EXCEPTIONS As String = "*_-+'" & DOUBLE_QUOTE & Chr(1)
+    Private Const DISALLOWED_WORD_CHARS As String = "()*-." & DOUBLE_QUOTE
 
     Private aFilterChars() As String = {ALLOWABLE_CHARS_ALL, ALLOWABLE_CHARS_NORMAL, ALLOWABLE_CHARS_ONLY, _
                                         ALLOWABLE_NUMBERS_ONLY, FINAL_SCRUB_EXCEPTIONS}
@@ -1069,7 +1069,7 @@ Public Class GoHookClass
             iCommaLocation = InStr(sString, "/")
             If iCommaLocation < 1 Then
                 sString = LCase(Trim(sString))
-                sString = Replace(sString, Chr(34), "")
+                sString = Replace(sString, DOUBLE_QUOTE, "")
 
                 Dim arraystring As String()
                 arraystring = Split(sString, ",")
@@ -3215,13 +3215,13 @@ Public Class GoHookClass
 
             If iLogFileLevel >= LoggingLevel.Medium Then
                 sTransmissionInputMessage = sTransmissionInputMessage & " [RAW USER INPUT] " _
-                     & sInputStringRaw & Chr(13) & Chr(10)
+                     & sInputStringRaw & vbCrLf
                 sTransmissionInputMessage = sTransmissionInputMessage & " [SCRUBBED INPUT] " _
-                     & sInputStringScrubbed & Chr(13) & Chr(10)
+                     & sInputStringScrubbed & vbCrLf
                 sTransmissionInputMessage = sTransmissionInputMessage & " [FINAL TOKENS  ] " _
-                    & xTestTokenArray & Chr(13) & Chr(10)
+                    & xTestTokenArray & vbCrLf
                 sTransmissionInputMessage = sTransmissionInputMessage & " [USR IP ADDRESS] " _
-                    & sRemoteAddress & Chr(13) & Chr(10)
+                    & sRemoteAddress & vbCrLf
 
                 If iLogFileLevel >= LoggingLevel.Maximum Then
                     sTransmissionInputMessage = sTransmissionInputMessage & " [MAX TOKENS    ] " _
