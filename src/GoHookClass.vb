@@ -1375,7 +1375,7 @@ Public Class GoHookClass
         s = New ArrayList
         For Each sString1 In aWords
 
-            sReturn = Trim(sString1).ToString()
+            sReturn = Trim(sString1)
             If sReturn.Length > 0 Then
                 s.Add(sReturn)
             End If
@@ -3165,7 +3165,7 @@ Public Class GoHookClass
         WriteDebugLogFile("- - - - - - - - - - - - " & sMSG)
 
         WriteDebugLogFile("Last " & MAXIMUM_ALLOWED_TOKENS.ToString _
-            & " elements of token array. Right$(" & CInt(146).ToString & ")")
+            & " elements of token array. Right$(146)")
         WriteDebugLogFile("[RAW][" & Right$(sInputStringRaw, 146) & "]")
         WriteDebugLogFile("[SCR][" & Right$(sInputStringScrubbed, 146) & "]")
         If nTokens = iTotalTokens Then
@@ -3227,7 +3227,7 @@ Public Class GoHookClass
                     sTransmissionInputMessage = sTransmissionInputMessage & " [MAX TOKENS    ] " _
                                  & iMaxTokens.ToString & vbCrLf
                     sTransmissionInputMessage = sTransmissionInputMessage & " [TOKEN COUNT   ] " _
-                                                      & CInt(iTokenCount + 1).ToString & vbCrLf
+                                                      & (iTokenCount + 1).ToString & vbCrLf
                     sTransmissionInputMessage = sTransmissionInputMessage & " [WORD COUNT    ] " _
                                                         & iWordCount.ToString & vbCrLf
 
