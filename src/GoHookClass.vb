@@ -15,8 +15,6 @@ Public Class GoHookClass
     Private iMaxTokens As Integer = MAXIMUM_ALLOWED_TOKENS
     Private iTokenCount As Integer
     Private iWordCount As Integer
-    Private iTEMPTokens As Integer
-    Private iTEMPWords As Integer
     Private iLogFileLevel As Integer = 0
     Private sGoHookDetails As String
     Private iDatabaseBrand As Integer = 0
@@ -192,7 +190,6 @@ Public Class GoHookClass
 
                     sInputString = InsertANDs(sInputString)
                     iTokenCount = FillTokenArray(sInputString, sArray, iMaxTokens)
-                    iTEMPTokens = iTokenCount + 1
 
                     If (iTokenCount >= 0) Then
 
@@ -211,7 +208,6 @@ Public Class GoHookClass
                     End If
 
                     iWordCount = CountWordTokens(sArray)
-                    iTEMPWords = iWordCount
                     xTestTokenArray = xGetTokenArrayString(sArray)
 
                     If (iTokenCount >= 0) And (iWordCount > 0) Then
@@ -1428,7 +1424,6 @@ Public Class GoHookClass
         Dim iInputRangeIndex(MAX_NUMBER_RANGES_IN_QUERY) As Integer                                                     'Counting # of ranges typed by user
         Dim iNumberOfNumberRanges As Integer
         Dim bReversed As Boolean
-        Dim bNotNumbers As String
 
 #End Region
 
@@ -1441,7 +1436,6 @@ Public Class GoHookClass
             sPrefix = ""
             sSuffix = ""
             sNewInput = LEFT_PAREN & Space(1)
-            bNotNumbers = ""
 
             If IsPrefixNumber(sString, iInputRangeIndex(iValueCounter), _
                 lFixedPartOfNumber, sPrefix) = True Then
@@ -1465,7 +1459,7 @@ Public Class GoHookClass
                         aStringLoop = Mid$(sString, iStringIndex, 1)
                         If aStringLoop = HYPHEN Then
 
-                            sNewInput = "NOT (" : bNotNumbers = "-"
+                            sNewInput = "NOT ("
 
                             If bReversed = False Then
                                 sPrefix = HYPHEN & sPrefix
