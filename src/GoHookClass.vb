@@ -22,7 +22,7 @@ Public Class GoHookClass
     Private sInputStringRaw As String
     Private sInputStringScrubbed As String
 
-    Private xTestTokenArray As String
+    Private sFinalTokens As String
 
     Private sAllRowsCharacter As String = ""
     Private bAllRowsCharacter As Boolean = False
@@ -208,7 +208,7 @@ Public Class GoHookClass
                     End If
 
                     iWordCount = CountWordTokens(sArray)
-                    xTestTokenArray = xGetTokenArrayString(sArray)
+                    sFinalTokens = GetTokenArrayString(sArray)
 
                     If (iTokenCount >= 0) And (iWordCount > 0) Then
                         m_clause = BuildSQLClause(sArray, iTokenCount, sFieldName)
@@ -2688,7 +2688,7 @@ Public Class GoHookClass
 #End Region
 
 
-#Region " Routine 12.3: -  InsertTokeAndText"
+#Region " Routine 12.3: -  InsertTokenAndText"
 
     Private Sub InsertTokenAndText(ByRef sArray(,) As String, ByVal iIndex As Integer, _
         ByVal sActualText As String, ByVal iToken As Integer)
@@ -3091,9 +3091,9 @@ Public Class GoHookClass
 #End Region
 
 
-#Region " Routine 13.7: -  xGetTokenArrayString"
+#Region " Routine 13.7: -  GetTokenArrayString"
 
-    Private Function xGetTokenArrayString(ByVal sArray(,) As String) As String
+    Private Function GetTokenArrayString(ByVal sArray(,) As String) As String
 
 #Region " Definitions"
 
@@ -3105,9 +3105,9 @@ Public Class GoHookClass
 #Region ""
 
         iTotalTokens = CountTotalTokens(sArray)
-        xGetTokenArrayString = "."
+        GetTokenArrayString = "."
         For iToken = 0 To iTotalTokens
-            xGetTokenArrayString = xGetTokenArrayString & sArray(iToken, TokenColumns.ActualText) & "."
+            GetTokenArrayString = GetTokenArrayString & sArray(iToken, TokenColumns.ActualText) & "."
         Next
 
 #End Region
@@ -3213,7 +3213,7 @@ Public Class GoHookClass
                 sTransmissionInputMessage = sTransmissionInputMessage & " [SCRUBBED INPUT] " _
                      & sInputStringScrubbed & vbCrLf
                 sTransmissionInputMessage = sTransmissionInputMessage & " [FINAL TOKENS  ] " _
-                    & xTestTokenArray & vbCrLf
+                    & sFinalTokens & vbCrLf
                 sTransmissionInputMessage = sTransmissionInputMessage & " [USR IP ADDRESS] " _
                     & sRemoteAddress & vbCrLf
 
