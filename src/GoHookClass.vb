@@ -134,7 +134,7 @@ Public Class GoHookClass
         Dim bCheck As Boolean
         Dim bExitNow As Boolean
         Dim iWhereClause As Integer
-        Dim m_clause As String
+        Dim sClause As String
         Dim sDefaultPhrase As String
         Dim sArray(MAX_SPELLING_WORDS, 1) As String
 
@@ -142,7 +142,7 @@ Public Class GoHookClass
 
 #Region ""
 
-        m_clause = ""
+        sClause = ""
         bExitNow = False
         sInputString = IsValidProductKey(sInputString, bPaidForProductKey, bTestProductKey)
         sInputStringRaw = sInputString
@@ -211,7 +211,7 @@ Public Class GoHookClass
                     sFinalTokens = GetTokenArrayString(sArray)
 
                     If (iTokenCount >= 0) And (iWordCount > 0) Then
-                        m_clause = BuildSQLClause(sArray, iTokenCount, sFieldName)
+                        sClause = BuildSQLClause(sArray, iTokenCount, sFieldName)
                     Else
                         If (iFoundStopWords > 0) Then
                             sInputString = Me.sDefaultSearchWord
@@ -230,17 +230,17 @@ Public Class GoHookClass
 
         If bExitNow = False Then
 
-            bSQLClauseHasChars = (Not (Len(m_clause) = 0))
+            bSQLClauseHasChars = (Not (Len(sClause) = 0))
 
             If bSQLClauseHasChars = True Then
-                m_clause = sCommandPrefix & m_clause & sCommandSuffix
+                sClause = sCommandPrefix & sClause & sCommandSuffix
             Else
                 If sDefaultSearchWord.Length > 0 Then
                     sDefaultPhrase = sDefaultSearchWord
                     sDefaultSearchWord = ""                                 'The default phrase is searched once
-                    m_clause = SQLClause(sDefaultPhrase)
+                    sClause = SQLClause(sDefaultPhrase)
                     sDefaultSearchWord = sDefaultPhrase
-                    bSQLClauseHasChars = (Len(m_clause) > 0)
+                    bSQLClauseHasChars = (Len(sClause) > 0)
                     bMajorInputProblem = True
                 End If
             End If
@@ -249,21 +249,21 @@ Public Class GoHookClass
             iWhereClause = InStr(sCommandPrefix, WHERE_CLAUSE, CompareMethod.Text)
 
             If iWhereClause > 10 Then
-                m_clause = Left$(sCommandPrefix, iWhereClause) & m_clause & sCommandSuffix
+                sClause = Left$(sCommandPrefix, iWhereClause) & sClause & sCommandSuffix
                 bSQLClauseHasChars = True
             Else
-                m_clause = "WHERE clause not found in GoHook CommandPrefix property"
+                sClause = "WHERE clause not found in GoHook CommandPrefix property"
                 bSQLClauseHasChars = False
             End If
         End If
 
         If iDatabaseBrand = DatabaseTypes.IndexingServices Then
-            m_clause = Trim(m_clause)
+            sClause = Trim(sClause)
         End If
 
-        WriteLogFile(m_clause)
+        WriteLogFile(sClause)
 
-        SQLClause = m_clause
+        SQLClause = sClause
 
 #End Region
 
@@ -587,8 +587,8 @@ Public Class GoHookClass
 
             While (Not EOF(iFile)) And (iSpellingWordCount < MAX_SPELLING_WORDS - 1)
 
-                Dim m_input As String = Trim(LineInput(iFile))
-                If Len(m_input) > 0 AndAlso Get2SpellingWords(m_input, sMisspelledWord, sCorrectSpelledWord) Then
+                Dim sInputLine As String = Trim(LineInput(iFile))
+                If Len(sInputLine) > 0 AndAlso Get2SpellingWords(sInputLine, sMisspelledWord, sCorrectSpelledWord) Then
                     aSpellingWordsRead(iSpellingWordCount, SpellingColumns.Misspelled) = sMisspelledWord
                     aSpellingWordsRead(iSpellingWordCount, SpellingColumns.CorrectSpelling) = sCorrectSpelledWord
                     iSpellingWordCount = iSpellingWordCount + 1
@@ -1067,14 +1067,14 @@ Public Class GoHookClass
                 sString = LCase(Trim(sString))
                 sString = Replace(sString, DOUBLE_QUOTE, "")
 
-                Dim arraystring As String()
-                arraystring = Split(sString, ",")
-                If arraystring.Length = 2 Then
+                Dim aSpellingWords As String()
+                aSpellingWords = Split(sString, ",")
+                If aSpellingWords.Length = 2 Then
 
-                    If Len(arraystring(0)) > 0 And Len(arraystring(1)) > 0 Then
+                    If Len(aSpellingWords(0)) > 0 And Len(aSpellingWords(1)) > 0 Then
 
-                        sLeftWord = arraystring(0)
-                        sRightWord = arraystring(1)
+                        sLeftWord = aSpellingWords(0)
+                        sRightWord = aSpellingWords(1)
                         Get2SpellingWords = True
 
                     End If
@@ -1130,10 +1130,10 @@ Public Class GoHookClass
 
 #Region " Definitions"
 
-        Dim sDoubleQuote As String
+        Dim sTwoSingleQuotes As String
         Dim iSingleQuotes As Integer
 
-        sDoubleQuote = "''"
+        sTwoSingleQuotes = "''"
 
 #End Region
 
@@ -1142,7 +1142,7 @@ Public Class GoHookClass
         iSingleQuotes = InStr(sString, SINGLE_QUOTE)
 
         If iSingleQuotes > 0 Then
-            sString = Replace(sString, SINGLE_QUOTE, sDoubleQuote)
+            sString = Replace(sString, SINGLE_QUOTE, sTwoSingleQuotes)
         End If
 
         ConvertSingleQuotes = sString
@@ -1275,9 +1275,9 @@ Public Class GoHookClass
         Dim sSingleChar As String
         Dim sNextChar As String
         Dim bInDoubleQuotes As Boolean
-        Dim sSpaces As String
+        Dim sParens As String
 
-        sSpaces = "()"
+        sParens = "()"
         bInDoubleQuotes = False
 
 #End Region
@@ -1287,7 +1287,7 @@ Public Class GoHookClass
         iStringLoop = InStr(sString, DOUBLE_QUOTE)                                                                      'Use this to see if quotes...
         If iStringLoop < 1 Then
 
-            If IsAllMatch(sString, sSpaces) = False Then
+            If IsAllMatch(sString, sParens) = False Then
                 If Right$(sString, 1) = LEFT_PAREN And InStr(Trim(sString), Space(1)) < 1 Then
                     sString = DOUBLE_QUOTE & sString & DOUBLE_QUOTE
                 Else
@@ -1364,31 +1364,31 @@ Public Class GoHookClass
         Dim sString1 As String                                                                                          'Single Word from field list
         Dim iIndex As Integer                                                                                           'Loop Index
         Dim aWords As String()
-        Dim s As ArrayList
+        Dim aFieldNames As ArrayList
         Dim sReturn As String = ""
 
         aWords = sFieldList.Split(vbComma)
-        s = New ArrayList
+        aFieldNames = New ArrayList
         For Each sString1 In aWords
 
             sReturn = Trim(sString1)
             If sReturn.Length > 0 Then
-                s.Add(sReturn)
+                aFieldNames.Add(sReturn)
             End If
 
         Next
 
-        If s.Count > 0 Then
+        If aFieldNames.Count > 0 Then
             If bAddSpaces = True Then
-                sReturn = sFieldNamePrefix & s(iIndex).ToString
-                For iIndex = 1 To s.Count - 1 Step 1
-                    sReturn = sReturn & sFieldNameSuffix & Mid$(sFieldNamePrefix, 4) & s(iIndex).ToString  'Brand's concatenation
+                sReturn = sFieldNamePrefix & aFieldNames(iIndex).ToString
+                For iIndex = 1 To aFieldNames.Count - 1 Step 1
+                    sReturn = sReturn & sFieldNameSuffix & Mid$(sFieldNamePrefix, 4) & aFieldNames(iIndex).ToString  'Brand's concatenation
                 Next iIndex
                 sReturn = sReturn & sFieldNameSuffix
             Else
-                sReturn = s(iIndex).ToString
-                For iIndex = 1 To s.Count - 1 Step 1
-                    sReturn = sReturn & Mid$(sFieldNamePrefix, 4) & s(iIndex).ToString
+                sReturn = aFieldNames(iIndex).ToString
+                For iIndex = 1 To aFieldNames.Count - 1 Step 1
+                    sReturn = sReturn & Mid$(sFieldNamePrefix, 4) & aFieldNames(iIndex).ToString
                 Next iIndex
             End If
         End If
@@ -1407,7 +1407,7 @@ Public Class GoHookClass
 
 #Region " Definitions"
 
-        Dim aStringLoop As String
+        Dim sPreviousChar As String
         Dim iIncrement As Double
         Dim iCounter As Double
         Dim iValueCounter As Integer
@@ -1456,8 +1456,8 @@ Public Class GoHookClass
 
                     If iStringIndex > 0 Then
 
-                        aStringLoop = Mid$(sString, iStringIndex, 1)
-                        If aStringLoop = HYPHEN Then
+                        sPreviousChar = Mid$(sString, iStringIndex, 1)
+                        If sPreviousChar = HYPHEN Then
 
                             sNewInput = "NOT ("
 
@@ -1632,22 +1632,22 @@ Public Class GoHookClass
 
 #Region " Definitions"
 
-        Dim iTemp As Long
+        Dim lTemp As Long
 
 #End Region
 
 #Region ""
 
-        iTemp = lngEnd
-        Dim iTempString As String
-        iTempString = strEnd
+        lTemp = lngEnd
+        Dim sTempString As String
+        sTempString = strEnd
         ReverseNumberRanges = False
 
         If lngBegin > lngEnd Then
             lngEnd = lngBegin
             strEnd = strBegin
-            lngBegin = iTemp
-            strBegin = iTempString
+            lngBegin = lTemp
+            strBegin = sTempString
             ReverseNumberRanges = True
         End If
 
@@ -1821,7 +1821,7 @@ Public Class GoHookClass
 
         Dim iAsteriskCount As Integer
         Dim bEscaped As Boolean
-        Dim iASCIILocation As Integer
+        Dim iAsteriskLocation As Integer
         Dim iIndex As Integer
 
 #End Region
@@ -1829,10 +1829,10 @@ Public Class GoHookClass
 
         iAsteriskCount = 0
         bEscaped = False
-        iASCIILocation = InStr(sString, ASTERISK)
+        iAsteriskLocation = InStr(sString, ASTERISK)
 
 
-        If iASCIILocation > 0 Then
+        If iAsteriskLocation > 0 Then
 
             sString = Space(2) & sString & Space(2)
 
@@ -2286,14 +2286,14 @@ Public Class GoHookClass
 
         Dim iCounter As Integer
         Dim iLocation As Integer
-        Dim sString2 As String
+        Dim sOriginalString As String
 
 #End Region
 
 #Region ""
 
         iCounter = Asc("A")
-        sString2 = sString
+        sOriginalString = sString
         sString = Space(2) & sString & Space(1)
 
 
@@ -2310,7 +2310,7 @@ Public Class GoHookClass
         End While
 
         sString = Trim(sString)
-        If Len(sString) > 0 Then sString = sString2
+        If Len(sString) > 0 Then sString = sOriginalString
         ScrubSingleChars = sString
 
 #End Region
@@ -2365,13 +2365,13 @@ Public Class GoHookClass
 
         Dim iCharPointer As Integer                'Points to char after current char
         Dim iTokenCounter As Integer               'Next work in array
-        Dim aDACharacter As String
-        Dim aLRParen As String
+        Dim sSingleChar As String
+        Dim sToken As String
 
         iCharPointer = 0
         iTokenCounter = 0
-        aDACharacter = ""
-        aLRParen = ""
+        sSingleChar = ""
+        sToken = ""
         Dim bInDoubleQuotes As Boolean = False
 
 #End Region
@@ -2383,88 +2383,88 @@ Public Class GoHookClass
         '"caspian sea" i tell the database to search for whole word tokens.
         sString = sString & Chr(END_CHAR)
 
-        While (aDACharacter <> Chr(END_CHAR)) And (iTokenCounter < intMaxTokens)
+        While (sSingleChar <> Chr(END_CHAR)) And (iTokenCounter < intMaxTokens)
 
             iCharPointer = iCharPointer + 1                                                                             'Get the next character and everystage
-            aDACharacter = Mid$(sString, iCharPointer, 1)
+            sSingleChar = Mid$(sString, iCharPointer, 1)
 
-            If (aDACharacter = DOUBLE_QUOTE) Then
+            If (sSingleChar = DOUBLE_QUOTE) Then
                 bInDoubleQuotes = Not (bInDoubleQuotes)
             End If
 
             If (bInDoubleQuotes = False) Then                                                                           'If we are not in double quotes keep on chugging
 
 
-                Select Case aDACharacter
+                Select Case sSingleChar
 
                     Case LEFT_PAREN
 
-                        sArray(iTokenCounter, TokenColumns.ActualText) = aDACharacter
+                        sArray(iTokenCounter, TokenColumns.ActualText) = sSingleChar
                         sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.LeftParen)
                         iTokenCounter = iTokenCounter + 1
-                        aLRParen = ""
+                        sToken = ""
 
                     Case RIGHT_PAREN
 
-                        aLRParen = Trim(Replace(aLRParen, DOUBLE_QUOTE, ""))
-                        sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                        sToken = Trim(Replace(sToken, DOUBLE_QUOTE, ""))
+                        sArray(iTokenCounter, TokenColumns.ActualText) = sToken
                         sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.Word)
                         iTokenCounter = iTokenCounter + 1
                         sArray(iTokenCounter, TokenColumns.ActualText) = RIGHT_PAREN
                         sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.RightParen)
                         iTokenCounter = iTokenCounter + 1
-                        aLRParen = ""
+                        sToken = ""
 
                     Case Space(1), Chr(END_CHAR), DOUBLE_QUOTE
 
-                        aLRParen = ConvertLogicals2UpperCase(aLRParen, bIgnoreCaseInLogicals)
+                        sToken = ConvertLogicals2UpperCase(sToken, bIgnoreCaseInLogicals)
 
-                        Select Case aLRParen
+                        Select Case sToken
 
                             Case "AND"
-                                sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                sArray(iTokenCounter, TokenColumns.ActualText) = sToken
                                 sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.AndToken)
-                                aLRParen = ""
+                                sToken = ""
                                 iTokenCounter = iTokenCounter + 1
 
                             Case "OR"
-                                sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                sArray(iTokenCounter, TokenColumns.ActualText) = sToken
                                 sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.OrToken)
-                                aLRParen = ""
+                                sToken = ""
                                 iTokenCounter = iTokenCounter + 1
 
                             Case "NOT"
-                                sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                sArray(iTokenCounter, TokenColumns.ActualText) = sToken
                                 sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.NotToken)
-                                aLRParen = ""
+                                sToken = ""
                                 iTokenCounter = iTokenCounter + 1
 
                             Case Else
 
-                                aLRParen = SpellCheck1Word(aLRParen)
-                                aLRParen = ScrubWord(aLRParen)
-                                aLRParen = ScrubSingleChars(aLRParen)
-                                If Len(aLRParen) > 0 Then
-                                    If IsStopWord(aLRParen, aStopWordsRead) = False Then
-                                        sArray(iTokenCounter, TokenColumns.ActualText) = aLRParen
+                                sToken = SpellCheck1Word(sToken)
+                                sToken = ScrubWord(sToken)
+                                sToken = ScrubSingleChars(sToken)
+                                If Len(sToken) > 0 Then
+                                    If IsStopWord(sToken, aStopWordsRead) = False Then
+                                        sArray(iTokenCounter, TokenColumns.ActualText) = sToken
                                         sArray(iTokenCounter, TokenColumns.Token) = CStr(Tokens.Word)
                                         iTokenCounter = iTokenCounter + 1
                                     Else
-                                        aStopWordsFound.Add(aLRParen)
+                                        aStopWordsFound.Add(sToken)
                                         iFoundStopWords = iFoundStopWords + 1
                                     End If
                                 End If
-                                aLRParen = ""
+                                sToken = ""
                             End Select
 
                     Case Else
 
-                        aLRParen = aLRParen & aDACharacter
+                        sToken = sToken & sSingleChar
 
                 End Select
 
             Else
-                aLRParen = aLRParen & aDACharacter
+                sToken = sToken & sSingleChar
             End If
             End While
 
