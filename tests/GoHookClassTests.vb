@@ -17,7 +17,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J1 - Phrase to clause"
+#Region " Phrase to clause"
 
     <Fact>
     Public Sub EachWordBecomesALikeJoinedWithAnd()
@@ -28,7 +28,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J2 - Boolean search"
+#Region " Boolean search"
 
     <Fact>
     Public Sub OrNotHyphenAndParenthesesBecomeOperators()
@@ -44,7 +44,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J3 - Quotes"
+#Region " Quotes"
 
     <Fact>
     Public Sub QuotedPhraseStaysOneTermAndAllowedSingleQuotesAreDoubled()
@@ -62,7 +62,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J4 - Input scrubbing"
+#Region " Input scrubbing"
 
     <Fact>
     Public Sub DisallowedCharactersAndSingleLettersAreRemoved()
@@ -79,7 +79,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J5 - Number ranges"
+#Region " Number ranges"
 
     <Fact>
     Public Sub NumberRangeBecomesAnOrListAndHyphenNegatesIt()
@@ -91,7 +91,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J6 - Wildcards"
+#Region " Wildcards"
 
     <Fact>
     Public Sub AsteriskWordsExpandToUnderscores()
@@ -120,7 +120,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J7 - Stop words"
+#Region " Stop words"
 
     <Fact>
     Public Sub StopWordsFromAnArrayEntryOfSeveralWordsAreLeftOut()
@@ -161,7 +161,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J8 - Spelling"
+#Region " Spelling"
 
     <Fact>
     Public Sub MisspelledWordsFromTheSpellingFileAreReplaced()
@@ -183,7 +183,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J9 - Whole statement"
+#Region " Whole statement"
 
     <Fact>
     Public Sub PrefixSuffixAllRowsAndDefaultPhraseMakeTheStatement()
@@ -208,7 +208,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J10 - Database brands and fields"
+#Region " Database brands and fields"
 
     <Fact>
     Public Sub EachBrandShapesFieldsItsOwnWay()
@@ -239,7 +239,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J11 - Shaping the output"
+#Region " Shaping the output"
 
     <Fact>
     Public Sub DataPrefixSuffixLowerCaseLogicalsAndTokenCap()
@@ -261,7 +261,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J12 - Logging"
+#Region " Logging"
 
     <Fact>
     Public Sub MaximumLoggingWritesTheClauseAndDetails()
@@ -289,7 +289,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J13 - Counts and version"
+#Region " Counts and version"
 
     <Fact>
     Public Sub CountsAndVersionOfTheLastQuery()
@@ -305,7 +305,7 @@ Public Class GoHookClassTests
 
 #End Region
 
-#Region " J14 - Product key"
+#Region " Product key"
 
     <Fact>
     Public Sub UnregisteredCopyKeepsFiveWordsWhateverTheKey()
