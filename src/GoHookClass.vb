@@ -948,7 +948,7 @@ Public Class GoHookClass
 
 #Region " PRIVATE CODE ROUTINES"
 
-#Region " Routine 00 - Reset spellcheck array"
+#Region " Routine 00 - Reset token array"
 
     Private Sub ResetArray(ByRef sArray(,) As String)
 
